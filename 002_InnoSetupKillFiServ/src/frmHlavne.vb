@@ -7,12 +7,16 @@ Public Class frmHlavne
         ProcesExistuje = False
         x = System.Diagnostics.Process.GetCurrentProcess.SessionId()
         For Each aProc In Process.GetProcesses
-            If aProc.ProcessName.ToLower = Nazov.ToLower Then
-                If Ukoncit Then aProc.Kill()
-                ProcesExistuje = True
-                ' Only the first match is handled; further copies are found on later ticks.
-                Exit For
-            End If
+            Try
+                If aProc.ProcessName.ToLower = Nazov.ToLower Then
+                    If Ukoncit Then aProc.Kill()
+                    ProcesExistuje = True
+                    ' Only the first match is handled; further copies are found on later ticks.
+                    Exit For
+                End If
+            Catch ex As InvalidOperationException
+                ' The process ended after GetProcesses listed it: it is skipped.
+            End Try
         Next
     End Function
 
