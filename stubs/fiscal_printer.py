@@ -12,6 +12,7 @@ Anything that cannot be parsed is answered with an "ERROR ..." line.
 Usage: python3 stubs/fiscal_printer.py COMn [FOLDER]    (FOLDER: where FiServ runs, default .)
 """
 import os
+import signal
 import subprocess
 import sys
 import time
@@ -61,7 +62,9 @@ def main():
         sys.exit(__doc__)
     folder = sys.argv[2] if len(sys.argv) > 2 else "."
     port, tty = os.path.join(folder, sys.argv[1]), os.path.join(folder, "printer.tty")
-    socat = subprocess.Popen(["socat", "pty,raw,echo=0,link=" + port, "pty,raw,echo=0,link=" + tty])
+    socat = subprocess.Popen(["socat", "pty,raw,echo=0,link=" + port, "pty,raw,echo=0,link=" + tty],
+                             stdout=subprocess.DEVNULL)
+    signal.signal(signal.SIGTERM, lambda signum, frame: sys.exit(0))
     try:
         while not os.path.exists(tty):
             time.sleep(0.05)
@@ -81,6 +84,7 @@ def main():
         pass
     finally:
         socat.terminate()
+        socat.wait()
 
 
 if __name__ == "__main__":
