@@ -44,8 +44,7 @@ namespace Telbetec.FiStore.FiStoreProv
 
                 m_RemPos.UnadviseProvider();
                 m_Channel.UnadviseCommander();
-                m_Channel.Close();
-                m_Channel.Dispose();
+                m_Channel.Dispose();   // closes the port too
                 m_Channel = null;
             }
         }
