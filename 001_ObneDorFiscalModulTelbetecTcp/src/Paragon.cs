@@ -601,8 +601,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             }
 
             bool Chyba = false;
-            // If the directory cannot be created, the write is skipped silently and no error
-            // reaches the caller.
+            // A directory that cannot be created throws to the caller, as a failed write does.
             if (!MyProject.Computer.FileSystem.DirectoryExists(FI.DirectoryName))
             {
                 try
@@ -615,6 +614,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                     Exception ex = e;
                     Chyba = true;
                     ProjectData.ClearProjectError();
+                    throw;
                 }
             }
 

@@ -50,8 +50,6 @@ namespace ObneDor.FiscalModul.TelbetecTcp
         private eTcpIOChyby ReadData(ref string Data)
         {
             eTcpIOChyby vysledok;
-            // The returned text is cut to the count read from Available before the read, not to
-            // the number of bytes Read actually returned.
             byte[] ByteArray = new byte[TcpClient.ReceiveBufferSize + 1];
             int PocetPrijatychZnakov = TcpClient.Available;
             if (PocetPrijatychZnakov == 0)
@@ -61,7 +59,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             else
             {
                 //citanie a zalogovanie
-                TcpStream.Read(ByteArray, 0, ByteArray.Length);
+                PocetPrijatychZnakov = TcpStream.Read(ByteArray, 0, ByteArray.Length);
                 Data = Encoding.UTF8.GetString(ByteArray, 0, PocetPrijatychZnakov);
                 string LogData = string.Format("{2}<<<RECEIVE{2}{1}{2}{2}{0}{2}", Data, DateAndTime.Now, Environment.NewLine);
 
@@ -142,6 +140,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
         public eTcpIOChyby Connect(string Adresa, int Port)
         {
             eTcpIOChyby vysledok;
+            DisConnect();
             TcpClient = new TcpClient();
 
             //nastavenie a pripojenie
@@ -162,6 +161,8 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                         {
                             vysledok = eTcpIOChyby.NenajdenyServer;
                             ProjectData.ClearProjectError();
+                            TcpClient.Close();
+                            TcpClient = null;
                             return vysledok;
                         }
                 }
@@ -176,6 +177,8 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             }
             else
             {
+                TcpClient.Close();
+                TcpClient = null;
                 vysledok = eTcpIOChyby.NeznamaChyba;
             }
 

@@ -127,6 +127,46 @@ namespace ObneDor.FiscalModul.TelbetecTcp.Tests
         }
 
         [Fact]
+        public void ReadsAReplyThatKeepsArrivingWhileItIsRead()
+        {
+            TcpListener Server = new TcpListener(IPAddress.Loopback, 0);
+            Server.Start();
+            m_Fm.Port = ((IPEndPoint)Server.LocalEndpoint).Port;
+            m_Fm.TimeOut = 5000;
+            string Reply = new string('x', 1000000);
+            // The reply comes in 100-byte pieces every 0.1 ms, so pieces also arrive between the
+            // reader's look at what is waiting and its read.
+            Thread Sender = new Thread(() =>
+            {
+                using (Socket Pos = Server.AcceptSocket())
+                {
+                    Pos.NoDelay = true;
+                    byte[] Data = System.Text.Encoding.UTF8.GetBytes(Reply + "\0");
+                    for (int i = 0; i < Data.Length; i += 100)
+                    {
+                        Pos.Send(Data, i, Math.Min(100, Data.Length - i), SocketFlags.None);
+                        for (Stopwatch Pause = Stopwatch.StartNew(); Pause.ElapsedTicks < Stopwatch.Frequency / 10000;)
+                        {
+                        }
+                    }
+                    Pos.Receive(new byte[100]);
+                }
+            });
+            Sender.Start();
+            try
+            {
+                string Odpoved;
+                Assert.Equal(eTcpIOChyby.OK, m_Fm.ParagonTlacit(new Paragon("1", m_Fm), out Odpoved));
+                Assert.Equal(Reply.Length, Odpoved.Length);
+            }
+            finally
+            {
+                Sender.Join(5000);
+                Server.Stop();
+            }
+        }
+
+        [Fact]
         public void UspornyRezimKeepsAwakeAndRestores()
         {
             UspornyRezim Rezim = new UspornyRezim();
