@@ -55,6 +55,7 @@ namespace Telbetec.FiStore.FiServ
         public void Dispose()
         {
             this.Stop();
+            m_DataProcess.Dispose();
 
             m_TcpEvent.Dispose();
             m_TcpDataComm.Dispose();
@@ -62,7 +63,6 @@ namespace Telbetec.FiStore.FiServ
 
         internal void Stop()
         {
-            m_DataProcess.Dispose();
             m_bActiveLoop = false;
         }
 
@@ -194,6 +194,8 @@ namespace Telbetec.FiStore.FiServ
         private void ReceivePosRequest(Socket f_InSocket)
         {
             byte[]  ReceiveBuffer = new Byte[1024];
+            char[]  ReceiveChars  = new char[Encoding.UTF8.GetMaxCharCount(ReceiveBuffer.Length)];
+            Decoder Utf8Decoder   = Encoding.UTF8.GetDecoder();   // keeps a character split between reads
 
             try
             {
@@ -219,12 +221,12 @@ namespace Telbetec.FiStore.FiServ
                         for(; (Pos < BytesRead)  &&  (ReceiveBuffer[Pos] != 0); Pos++)
                         {
                         }
-                        string Data = Encoding.UTF8.GetString(ReceiveBuffer, i, Pos - i);
+                        string Data = new string(ReceiveChars, 0, Utf8Decoder.GetChars(ReceiveBuffer, i, Pos - i, ReceiveChars, 0));
                         
                         m_TcpDataComm.ReadedData(f_InSocket, Data, false);
                         
                         Request += Data;
-                        if(Pos < ReceiveBuffer.Length  &&  ReceiveBuffer[Pos] == 0)
+                        if(Pos < BytesRead  &&  ReceiveBuffer[Pos] == 0)
                         {
                             Pos++;
                             m_DataProcess.AddPrinterMessage(f_InSocket, Request);

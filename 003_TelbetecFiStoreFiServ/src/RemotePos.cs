@@ -98,6 +98,12 @@ namespace Telbetec.FiStore.FiServ
         {
             string ResultMsg;
 
+            // Priradenie socketu do frontu odchozich zprav
+            if(this.IsNewConnection(f_Socket))
+            {
+                this.AddConnection(f_Socket);
+            }
+
             // PING - TCP/IP - response is needed
             if(!string.IsNullOrEmpty(f_Request))
             {
@@ -122,12 +128,6 @@ namespace Telbetec.FiStore.FiServ
 
             f_Request = f_Request.Trim();
             
-            // Priradenie socketu do frontu odchozich zprav
-            if(this.IsNewConnection(f_Socket))
-            {
-                this.AddConnection(f_Socket);
-            }
-
             SReqRspData MsgData;
 
             MsgData        = new SReqRspData();

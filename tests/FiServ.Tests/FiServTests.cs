@@ -78,6 +78,21 @@ namespace FiServ.Tests
         }
 
         [Fact]
+        public void JoinsARequestThatComesInTwoPieces()
+        {
+            Start("COM8");
+            // The first piece ends inside the two bytes of "ľ", at the end of the 1024-byte read.
+            string Receipt = c_Receipt.Replace("Hello", new string('x', 975) + "ľudia");
+            using (PosClient Client = new PosClient(m_Port))
+            {
+                Client.SendInTwo(Receipt, 1024);
+                Assert.Equal(Receipt, m_Printer.ReadCommand());
+                Client.SendInTwo("PING", 2);
+                Assert.Equal("PONG", Client.Receive());
+            }
+        }
+
+        [Fact]
         public void AnswersAnErrorWhenThePrinterPortCannotBeOpened()
         {
             Start("COM9");

@@ -24,6 +24,15 @@ namespace FiServ.Tests
             m_Client.GetStream().Write(Data, 0, Data.Length);
         }
 
+        /// <summary>Sends the request in two writes 200 ms apart, the first one f_Split bytes long.</summary>
+        public void SendInTwo(string f_Request, int f_Split)
+        {
+            byte[] Data = Encoding.UTF8.GetBytes(f_Request + "\0");
+            m_Client.GetStream().Write(Data, 0, f_Split);
+            Thread.Sleep(200);
+            m_Client.GetStream().Write(Data, f_Split, Data.Length - f_Split);
+        }
+
         /// <summary>The reply without its NUL; an IOException when none comes in time.</summary>
         public string Receive(int f_TimeOut = 10000)
         {
