@@ -38,6 +38,7 @@ namespace Telbetec.FiStore.PrinterChannel
         private string m_PortName;
         private Encoding m_Encoding;
         private string m_LockState = "ComLock";
+        private readonly object m_PacketLock = new object();
         private IDataCommLogMsg m_MyLog = LogFactory.CreateDataCommLog("FP_LinkLayer");
         #endregion //Variables
 
@@ -51,7 +52,7 @@ namespace Telbetec.FiStore.PrinterChannel
             r_ExtendTimeOut = 0;
             try
             {
-                StreamReader l_Reader = new StreamReader(GetConfigFileName());
+                using (StreamReader l_Reader = new StreamReader(GetConfigFileName()))
                 // The loop only ends by an exception: the ReadLine null at end of file makes Split
                 // throw, and the empty catch swallows it. A missing file or bad number also leaves
                 // ExtendTimeOut at zero, or at the last value read before the failure.
@@ -165,7 +166,7 @@ namespace Telbetec.FiStore.PrinterChannel
                 {
                     m_ReadedPacket = "";
                     // The service thread starts before the port opens; until the port is open it
-                    // only idles in the loop.
+                    // only idles in the loop, and it is stopped again when the port does not open.
                     m_DataReceivedThread = new Thread(new ThreadStart(ServiceLoop));
                     m_bActiveDataReceivedThread = true;
                     m_DataReceivedThread.Start();
@@ -188,6 +189,8 @@ namespace Telbetec.FiStore.PrinterChannel
                 {
                     LastException = Err;
                     m_MyLog.ConnectionError(m_SerialPort, Err);
+                    m_bActiveDataReceivedThread = false;
+                    m_DataReceivedThread.Join();
                     return PrintChannelExcept.DeviceConnection;
                 }
 
@@ -267,15 +270,13 @@ namespace Telbetec.FiStore.PrinterChannel
             if (m_SerialPort.IsOpen == false)
                 return PrintChannelExcept.NoOpened;
 
-            // An empty buffer means nothing has arrived since the last complete packet, so the
-            // lock on the string is never taken on an empty value.
+            // An empty buffer means nothing has arrived since the last complete packet.
             if (string.IsNullOrEmpty(m_ReadedPacket))
                 return PrintChannelExcept.NoPacket;
 
-            // The lock object is the buffer string itself, the same one ServiceLoop locks; each
-            // reassignment swaps the lock object, so the two threads only exclude each other while
-            // they hold the same instance.
-            lock (m_ReadedPacket)
+            // ServiceLoop takes the same lock to read the port and append, so the two threads never
+            // read the port or change the buffer at the same time.
+            lock (m_PacketLock)
             {
                 if (m_SerialPort.BytesToRead > 0)
                 {
@@ -372,11 +373,11 @@ namespace Telbetec.FiStore.PrinterChannel
                         if (IsSerialPortError())
                             break;
 
-                        if (m_SerialPort.BytesToRead > 0)
+                        lock (m_PacketLock)
                         {
-                            string Buffer = m_SerialPort.ReadExisting();
-                            lock (m_ReadedPacket)
+                            if (m_SerialPort.BytesToRead > 0)
                             {
+                                string Buffer = m_SerialPort.ReadExisting();
                                 m_ReadedPacket = m_ReadedPacket + Buffer;
                                 if (m_ReadedPacket.EndsWith(m_PacketTrailer) == true)
                                 {

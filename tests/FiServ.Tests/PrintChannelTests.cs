@@ -72,6 +72,32 @@ namespace FiServ.Tests
         }
 
         [Fact]
+        public void ReadPolledWhileTheReplyArrivesGetsItWhole()
+        {
+            NewChannel();
+            Assert.Equal(PrintChannelExcept.NoExcept, m_Channel.Open("COM7"));
+            StringBuilder Sent = new StringBuilder();
+            for (int i = 0; i < 3000; i++)
+                Sent.Append(i).Append(' ');
+            Sent.Append('\n');
+            Thread Sender = new Thread(() =>
+            {
+                for (int i = 0; i < Sent.Length; i += 20)
+                {
+                    m_Printer.Send(Sent.ToString(i, Math.Min(20, Sent.Length - i)));
+                    Thread.Sleep(1);
+                }
+            });
+            Sender.Start();
+
+            string Reply = null;
+            for (Stopwatch Watch = Stopwatch.StartNew(); Reply == null && Watch.ElapsedMilliseconds < 30000;)
+                m_Channel.Read(out Reply);
+            Sender.Join();
+            Assert.Equal(Sent.ToString(), Reply);
+        }
+
+        [Fact]
         public void ReportsTimeOutLengthenedByExtendTimeOut()
         {
             string Cfg = Path.ChangeExtension(typeof(PrintChannel).Assembly.Location, "cfg");
@@ -100,6 +126,11 @@ namespace FiServ.Tests
             Assert.Equal(PrintChannelExcept.InvalidParam, m_Channel.Open("LPT1"));
             Assert.Equal(PrintChannelExcept.InvalidParam, m_Channel.Open("COMX"));
             Assert.Equal(PrintChannelExcept.NoOpened, m_Channel.Write("STATUS\n", 100));
+            // A port that does not open leaves no service thread behind.
+            int Threads = Process.GetCurrentProcess().Threads.Count;
+            for (int i = 0; i < 10; i++)
+                Assert.Equal(PrintChannelExcept.DeviceConnection, m_Channel.Open("COM9"));
+            Assert.InRange(Process.GetCurrentProcess().Threads.Count, 0, Threads + 4);
 
             Assert.Equal(PrintChannelExcept.NoExcept, m_Channel.Open("COM7"));
             Assert.Equal(PrintChannelExcept.InvalidParam, m_Channel.Write("STATUS", 100));
