@@ -78,23 +78,24 @@ namespace Telbetec.Utils
 
 		/// <summary>
 		/// Builds the table from bit-reversed MSB-first entries, which gives the reflected table;
-		/// the table is filled lazily without locking.
+		/// the table is built lazily without locking and shared only once it is complete.
 		/// </summary>
 		private static void SInitTable()
 		{
 			if (s_adwTable != null)
 				return;
 
-			s_adwTable = new uint[256];
+			uint[] adwTable = new uint[256];
 			uint dwCRC32Poly = 0x04C11DB7;
 
 			for (uint iBytePos = 0; iBytePos <= 255; iBytePos++)
 			{
-				s_adwTable[iBytePos] = ReverseBites(iBytePos, 8) << 24;
+				adwTable[iBytePos] = ReverseBites(iBytePos, 8) << 24;
 				for (byte j = 0; j < 8; j++)
-					s_adwTable[iBytePos] = (s_adwTable[iBytePos] << 1) ^ (((s_adwTable[iBytePos] & 0x80000000) != 0) ? dwCRC32Poly : 0);
-				s_adwTable[iBytePos] = ReverseBites(s_adwTable[iBytePos], 32);
+					adwTable[iBytePos] = (adwTable[iBytePos] << 1) ^ (((adwTable[iBytePos] & 0x80000000) != 0) ? dwCRC32Poly : 0);
+				adwTable[iBytePos] = ReverseBites(adwTable[iBytePos], 32);
 			}
+			s_adwTable = adwTable;
 		}
 
 

@@ -528,7 +528,10 @@ namespace Telbetec.Utils
             // Closes the header block of the current log first, so its PrintAfter text is written
             // before the log leaves the list.
             if (s_CurrentLog == f_LogDD)
+            {
                 EndLogDisplay();
+                s_CurrentLog = null;
+            }
             s_LogList.Remove(f_LogDD);
         }
 
@@ -563,9 +566,9 @@ namespace Telbetec.Utils
             if (!s_bConsoleActive)
                 return;
 
-            // Starts a new line only when the cursor is past column 1, so a footer never joins a
-            // half-written line.
-            if (System.Console.CursorLeft > 1)
+            // Starts a new line only when the cursor is not at the start of a line, so a footer never
+            // joins a half-written line.
+            if (System.Console.CursorLeft > 0)
                 System.Console.WriteLine();
         }
 
