@@ -16,6 +16,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
         NetworkStream TcpStream;
         string LogCesta;
         bool _LogZapnuty;
+        Decoder Utf8Decoder = Encoding.UTF8.GetDecoder();   // keeps a character split between reads
 
         public TcpIO()
         {
@@ -60,7 +61,8 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             {
                 //citanie a zalogovanie
                 PocetPrijatychZnakov = TcpStream.Read(ByteArray, 0, ByteArray.Length);
-                Data = Encoding.UTF8.GetString(ByteArray, 0, PocetPrijatychZnakov);
+                char[] Znaky = new char[Encoding.UTF8.GetMaxCharCount(PocetPrijatychZnakov)];
+                Data = new string(Znaky, 0, Utf8Decoder.GetChars(ByteArray, 0, PocetPrijatychZnakov, Znaky, 0));
                 string LogData = string.Format("{2}<<<RECEIVE{2}{1}{2}{2}{0}{2}", Data, DateAndTime.Now, Environment.NewLine);
 
                 if (LogZapnuty == true)

@@ -133,35 +133,39 @@ namespace ObneDor.FiscalModul.TelbetecTcp.Tests
             Server.Start();
             m_Fm.Port = ((IPEndPoint)Server.LocalEndpoint).Port;
             m_Fm.TimeOut = 5000;
-            string Reply = new string('x', 1000000);
+            string Reply = new System.Text.StringBuilder().Insert(0, "xľ", 160000).ToString();
+            byte[] Data = System.Text.Encoding.UTF8.GetBytes(Reply + "\0");
             // The reply comes in 100-byte pieces every 0.1 ms, so pieces also arrive between the
-            // reader's look at what is waiting and its read.
-            Thread Sender = new Thread(() =>
-            {
-                using (Socket Pos = Server.AcceptSocket())
-                {
-                    Pos.NoDelay = true;
-                    byte[] Data = System.Text.Encoding.UTF8.GetBytes(Reply + "\0");
-                    for (int i = 0; i < Data.Length; i += 100)
-                    {
-                        Pos.Send(Data, i, Math.Min(100, Data.Length - i), SocketFlags.None);
-                        for (Stopwatch Pause = Stopwatch.StartNew(); Pause.ElapsedTicks < Stopwatch.Frequency / 10000;)
-                        {
-                        }
-                    }
-                    Pos.Receive(new byte[100]);
-                }
-            });
-            Sender.Start();
+            // reader's look at what is waiting and its read, and reads end inside a "ľ". That
+            // happens seldom while both threads share a processor, hence three rounds.
             try
             {
-                string Odpoved;
-                Assert.Equal(eTcpIOChyby.OK, m_Fm.ParagonTlacit(new Paragon("1", m_Fm), out Odpoved));
-                Assert.Equal(Reply.Length, Odpoved.Length);
+                for (int Round = 0; Round < 3; Round++)
+                {
+                    Thread Sender = new Thread(() =>
+                    {
+                        using (Socket Pos = Server.AcceptSocket())
+                        {
+                            Pos.NoDelay = true;
+                            for (int i = 0; i < Data.Length; i += 100)
+                            {
+                                Pos.Send(Data, i, Math.Min(100, Data.Length - i), SocketFlags.None);
+                                for (Stopwatch Pause = Stopwatch.StartNew(); Pause.ElapsedTicks < Stopwatch.Frequency / 10000;)
+                                {
+                                }
+                            }
+                            Pos.Receive(new byte[100]);
+                        }
+                    });
+                    Sender.Start();
+                    string Odpoved;
+                    Assert.Equal(eTcpIOChyby.OK, m_Fm.ParagonTlacit(new Paragon("1", m_Fm), out Odpoved));
+                    Assert.Equal(Reply, Odpoved);
+                    Sender.Join(5000);
+                }
             }
             finally
             {
-                Sender.Join(5000);
                 Server.Stop();
             }
         }
