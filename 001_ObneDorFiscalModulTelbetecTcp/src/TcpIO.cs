@@ -203,6 +203,9 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                 {
                     ProjectData.SetProjectError(ex);
                     var Error = ex;
+                    TcpClient.Close();
+                    TcpClient = null;
+                    TcpStream = null;
                     vysledok = eTcpIOChyby.NeznamaChyba;
                     ProjectData.ClearProjectError();
                     return vysledok;
