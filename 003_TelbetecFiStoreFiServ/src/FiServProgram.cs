@@ -243,7 +243,7 @@ namespace Telbetec.FiStore.FiServ
                     {
                         m_fsCntrl.StopListening();
 
-                        this.DisplayError(ErrMsg);
+                        this.DisplayError("{0}", ErrMsg);
                         break;
                     }
                     

@@ -56,6 +56,7 @@ namespace Telbetec.FiStore.FiServ
         {
             this.Stop();
             m_DataProcess.Dispose();
+            m_SleepEvent.Dispose();
 
             m_TcpEvent.Dispose();
             m_TcpDataComm.Dispose();
