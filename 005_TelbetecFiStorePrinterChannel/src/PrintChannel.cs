@@ -324,9 +324,9 @@ namespace Telbetec.FiStore.PrinterChannel
                 try
                 {
                     m_MyLog.SendData(m_SerialPort, Data, false);
-                    m_SerialPort.Write(Data);
                     if (TimeOut > 0)
                         m_TimeOutTicks = DateTime.Now.AddMilliseconds(TimeOut + r_ExtendTimeOut).Ticks;
+                    m_SerialPort.Write(Data);
                     return PrintChannelExcept.NoExcept;
                 }
                 catch (Exception Err)
@@ -434,8 +434,8 @@ namespace Telbetec.FiStore.PrinterChannel
             string[] ports = SerialPort.GetPortNames();
             foreach (string port in ports)
             {
-                // Substring match, so "COM1" also matches "COM10".
-                if (!string.IsNullOrEmpty(port) && port.Contains(f_PortName))
+                // Whole-name match, so "COM1" does not match "COM10".
+                if (!string.IsNullOrEmpty(port) && port == f_PortName)
                     return true;
             }
 
