@@ -314,10 +314,9 @@ namespace ObneDor.FiscalModul.TelbetecTcp
         private string DecodeID(string Idecko)
         {
             string vysledok = "";
-            int loopTo = Idecko.Length - 1;
-            for (int i = 0, loopTo1 = loopTo; i <= loopTo1; i += 3)
+            for (int i = 0; i < Idecko.Length; i += 3)
             {
-                vysledok += Conversions.ToString(Strings.Chr(Conversions.ToInteger(Idecko.Substring(i, 3))));
+                vysledok += Strings.Chr(Conversions.ToInteger(Idecko.Substring(i, 3)));
             }
 
             return vysledok;
@@ -346,8 +345,6 @@ namespace ObneDor.FiscalModul.TelbetecTcp
 
         public Paragon(string ID, FM Fiscal)
         {
-            _ID = "";
-            _Obsah = null;
             _SumaCelkom = 0.0;
             _SumaCelkom_A = 0.0;
             _SumaCelkom_B = 0.0;
@@ -359,7 +356,6 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             _XML = "";
             _ID = ID;
             _fisc = Fiscal;
-            _Obsah = null;
             _Obsah = new List<Polozka>();
         }
 
@@ -391,7 +387,6 @@ namespace ObneDor.FiscalModul.TelbetecTcp
         /// </summary>
         public string ParagonUzatvorit(string Hlavicka, string Pata, string Predavac, double SumaPlatby, string SposobPlatby)
         {
-            string vysledok = "";
             string radek;
             string nazov;
             string Sumacelk;
@@ -404,10 +399,10 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             _XML = string.Format(Resources.FiscalReceipts_FiscalReceiptBeginID, ID);
             if (!string.IsNullOrEmpty(Hlavicka.Trim()))
             {
-                string[] Zmena = Hlavicka.Split('\r');
-                foreach (var Mesto in Zmena)
+                string[] Riadky = Hlavicka.Split('\r');
+                foreach (var Riadok in Riadky)
                 {
-                    radek = Mesto.Replace("\n", "");
+                    radek = Riadok.Replace("\n", "");
                     radek = Ostatne.IbaPovoleneZnaky(radek);
                     if (radek.Length > Fisc.SirkaTlace)
                     {
@@ -436,7 +431,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                 NazovMnozstva = Ostatne.IbaPovoleneZnaky(Polozka.NazovMnozstva);
                 // A unit name starting with a digit is dropped when the unit price has a decimal
                 // point. The unit is then cut to at most three characters.
-                if (NazovMnozstva.Length > 0 && char.IsDigit(Conversions.ToChar(Strings.Left(NazovMnozstva, 1))) & jednotkCena.Contains("."))
+                if (NazovMnozstva.Length > 0 && char.IsDigit(NazovMnozstva[0]) & jednotkCena.Contains("."))
                 {
                     NazovMnozstva = "";
                 }
@@ -517,8 +512,8 @@ namespace ObneDor.FiscalModul.TelbetecTcp
 
                 if (!string.IsNullOrEmpty(Polozka.Poznamka.Trim()))
                 {
-                    string[] strarr = Polozka.Poznamka.Split('\r');
-                    foreach (var Pozn in strarr)
+                    string[] Poznamky = Polozka.Poznamka.Split('\r');
+                    foreach (var Pozn in Poznamky)
                     {
                         radek = Pozn.Replace("\n", "");
                         radek = Ostatne.IbaPovoleneZnaky(radek);
@@ -554,10 +549,10 @@ namespace ObneDor.FiscalModul.TelbetecTcp
 
             if (!string.IsNullOrEmpty(Pata.Trim()))
             {
-                string[] Polea = Pata.Split('\r');
-                foreach (var Casti in Polea)
+                string[] Riadky = Pata.Split('\r');
+                foreach (var Riadok in Riadky)
                 {
-                    radek = Casti.Replace("\n", "");
+                    radek = Riadok.Replace("\n", "");
                     radek = Ostatne.IbaPovoleneZnaky(radek);
                     if (radek.Length > Fisc.SirkaTlace)
                     {
@@ -600,28 +595,13 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                 Obsah2 += "\r\n";
             }
 
-            bool Chyba = false;
             // A directory that cannot be created throws to the caller, as a failed write does.
             if (!MyProject.Computer.FileSystem.DirectoryExists(FI.DirectoryName))
             {
-                try
-                {
-                    MyProject.Computer.FileSystem.CreateDirectory(FI.DirectoryName);
-                }
-                catch (Exception e)
-                {
-                    ProjectData.SetProjectError(e);
-                    Exception ex = e;
-                    Chyba = true;
-                    ProjectData.ClearProjectError();
-                    throw;
-                }
+                MyProject.Computer.FileSystem.CreateDirectory(FI.DirectoryName);
             }
 
-            if (!Chyba)
-            {
-                Ostatne.StrToFile(Obsah2, FI.FullName, false);
-            }
+            Ostatne.StrToFile(Obsah2, FI.FullName, false);
         }
 
         /// <summary>
@@ -632,13 +612,12 @@ namespace ObneDor.FiscalModul.TelbetecTcp
         public bool ObnovZDisku(int CisloDU, int CisloParagon)
         {
             bool vysledok;
-            bool ok = true;
             var FI = new FileInfo($@"{Fisc.CestaHDD}Journal\{CisloDU:0000}\{CisloParagon:0000}.csv");
             string Obsah = "";
             var Chyba = false;
             var polozka = default(Polozka);
             string ID = "";
-            string[] strarr;
+            string[] Riadky;
             if (!FI.Exists)
             {
                 vysledok = false;
@@ -649,12 +628,9 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                 {
                     Obsah = My.MyProject.Computer.FileSystem.ReadAllText(FI.FullName, Encoding.Default);
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(e);
-                    Exception ex = e;
                     Chyba = true;
-                    ProjectData.ClearProjectError();
                 }
 
                 if (Chyba)
@@ -663,15 +639,13 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                 }
                 else
                 {
-                    _Obsah = null;
                     _Obsah = new List<Polozka>();
                     // The file is split on CR and stray LF characters are stripped, so CRLF line
                     // endings leave no empty lines behind.
-                    strarr = Obsah.Split('\r');
-                    foreach (var Riadok in strarr)
+                    Riadky = Obsah.Split('\r');
+                    foreach (var Riadok in Riadky)
                     {
-                        var Riadok2 = Riadok;
-                        Riadok2 = Riadok2.Replace("\r", "").Replace("\n", "");
+                        var Riadok2 = Riadok.Replace("\r", "").Replace("\n", "");
                         if (!string.IsNullOrEmpty(Riadok2))
                         {
                             ID = VratPole(Riadok2, 0);
@@ -721,7 +695,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
 
                     _ID = ID;
                     SumaPocitaj();
-                    vysledok = ok;
+                    vysledok = true;
                 }
             }
 

@@ -1,6 +1,5 @@
 using System;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System.Net.Sockets;
 using System.Text;
 
@@ -152,9 +151,7 @@ namespace ObneDor.FiscalModul.TelbetecTcp
             }
             catch (SocketException ex)
             {
-                ProjectData.SetProjectError(ex);
-                var Error = ex;
-                switch (Error.ErrorCode)
+                switch (ex.ErrorCode)
                 {
                     // Socket error 11001 means the host name could not be resolved. Any other
                     // connect failure falls through to the Connected check and returns
@@ -162,14 +159,11 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                     case 11001:
                         {
                             vysledok = eTcpIOChyby.NenajdenyServer;
-                            ProjectData.ClearProjectError();
                             TcpClient.Close();
                             TcpClient = null;
                             return vysledok;
                         }
                 }
-
-                ProjectData.ClearProjectError();
             }
 
             if (TcpClient.Connected == true)
@@ -199,15 +193,12 @@ namespace ObneDor.FiscalModul.TelbetecTcp
                     TcpStream.Close();
                     TcpStream.Dispose();
                 }
-                catch (SocketException ex)
+                catch (SocketException)
                 {
-                    ProjectData.SetProjectError(ex);
-                    var Error = ex;
                     TcpClient.Close();
                     TcpClient = null;
                     TcpStream = null;
                     vysledok = eTcpIOChyby.NeznamaChyba;
-                    ProjectData.ClearProjectError();
                     return vysledok;
                 }
             }
