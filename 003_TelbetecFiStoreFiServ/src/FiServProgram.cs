@@ -62,7 +62,7 @@ namespace Telbetec.FiStore.FiServ
 
                 for(int i = 0; i < Settings.Count; i++)
                 {
-                    int    Max;
+                    int    Num;
 
                     Key = Settings.GetKey(i);
                     Val = Settings[i];
@@ -79,8 +79,8 @@ namespace Telbetec.FiStore.FiServ
                             
                             try
                             {
-                                Max = Int32.Parse(Val.Substring(3));
-                                if(Max > 0  &&  Max < 256)
+                                Num = Int32.Parse(Val.Substring(3));
+                                if(Num > 0  &&  Num < 256)
                                 {
                                     m_PrinterPort = Val;
                                 }

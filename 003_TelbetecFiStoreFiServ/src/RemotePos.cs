@@ -119,7 +119,7 @@ namespace Telbetec.FiStore.FiServ
                 {
                     if(!string.IsNullOrEmpty(ResultMsg))
                     {
-                        this.MySendResponse(ResultMsg, (object)f_Socket);
+                        this.MySendResponse(ResultMsg, f_Socket);
                     }
 
                     return;
