@@ -62,44 +62,44 @@ namespace Telbetec.Utils
                 if (m_OutList == null || f_CfgName == null || f_CfgVal == null)
                     return false;
 
-                string __Type = null;
+                string strType = null;
                 // A name with a prefix has the form "type.n:name", for example "file.2:Path" sets
                 // Path on the second file output; "file:Path" or a bare name goes to the first
                 // matching output only.
-                int __Pos = f_CfgName.IndexOf(':');
+                int nPos = f_CfgName.IndexOf(':');
                 // A colon at position 0 does not count as a prefix, so ":Path" is passed on whole
                 // as the name with no type and no index.
-                if (__Pos > 0)
+                if (nPos > 0)
                 {
-                    __Type = f_CfgName.Substring(0, __Pos).ToLower();
-                    if (f_CfgName.Length <= __Pos + 1)
+                    strType = f_CfgName.Substring(0, nPos).ToLower();
+                    if (f_CfgName.Length <= nPos + 1)
                         return false;
-                    f_CfgName = f_CfgName.Substring(__Pos + 1);
-                    __Pos = __Type.IndexOf('.');
-                    if (__Pos > 0)
+                    f_CfgName = f_CfgName.Substring(nPos + 1);
+                    nPos = strType.IndexOf('.');
+                    if (nPos > 0)
                     {
-                        string strIndex = __Type.Substring(__Pos + 1);
-                        __Type = __Type.Substring(0, __Pos);
-                        // From here __Pos holds the wanted output index counted from 1; when there
+                        string strIndex = strType.Substring(nPos + 1);
+                        strType = strType.Substring(0, nPos);
+                        // From here nPos holds the wanted output index counted from 1; when there
                         // is no dot it still holds the colon position, which is always above 0, so
                         // only a match at that count is taken.
-                        __Pos = int.Parse(strIndex);
+                        nPos = int.Parse(strIndex);
                     }
                     // "file.2:" with nothing before the dot leaves an empty type, which must match
                     // any output just as a name without a prefix does.
-                    if (__Type == "") __Type = null; // Null is same type as ""
+                    if (strType == "") strType = null; // Null is same type as ""
                 }
 
                 int nOutCnt = 0;
                 for (int i = 0; i < m_OutList.Count; i++)
                 {
-                    if (__Type == null || __Type == m_OutList[i].Type)
+                    if (strType == null || strType == m_OutList[i].Type)
                     {
                         nOutCnt++;
                         // An index of 0 or below takes the first output of the type; an index
                         // beyond the count of outputs of that type finds nothing and returns
                         // false.
-                        if (__Pos <= 0 || __Pos == nOutCnt)
+                        if (nPos <= 0 || nPos == nOutCnt)
                             return m_OutList[i].SetConfigValue(f_CfgName, f_CfgVal);
                     }
                 }
@@ -118,11 +118,11 @@ namespace Telbetec.Utils
                 if (string.IsNullOrEmpty(f_OutputDefinition))
                     return false;
 
-                string __Type = f_OutputDefinition;
+                string strType = f_OutputDefinition;
                 int nPos = f_OutputDefinition.IndexOf(':');
                 if (nPos > 0)
                 {
-                    __Type = f_OutputDefinition.Substring(0, nPos);
+                    strType = f_OutputDefinition.Substring(0, nPos);
                     // This is always true, so "file:" gives an empty string, never null, to the
                     // file writer.
                     if (f_OutputDefinition.Length > nPos)
@@ -135,7 +135,7 @@ namespace Telbetec.Utils
 
                 // A definition with no colon is itself the type, so "CON" and "con:" both add a
                 // console output.
-                switch (__Type.ToUpper())
+                switch (strType.ToUpper())
                 {
                     case "CON":
                         // The console writer takes this log object, while a file writer takes only
