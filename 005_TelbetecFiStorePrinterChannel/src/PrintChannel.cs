@@ -23,7 +23,7 @@ namespace Telbetec.FiStore.PrinterChannel
         }
 
         #region Constants
-        private const string m_PacketTrailer = "\n";
+        private const string c_PacketTrailer = "\n";
         private const int c_RefreshTime = 10;
         #endregion //Constants
 
@@ -58,12 +58,7 @@ namespace Telbetec.FiStore.PrinterChannel
                 // ExtendTimeOut at zero, or at the last value read before the failure.
                 while (true)
                 {
-                    string msg = l_Reader.ReadLine();
-                    string cmdLine = msg;
-                    string[] arrSplit;
-                    char[] delimiter = new char[1];
-                    delimiter[0] = '=';
-                    arrSplit = cmdLine.Split(delimiter);
+                    string[] arrSplit = l_Reader.ReadLine().Split('=');
                     if (arrSplit.Length == 2)
                     {
                         if (arrSplit[0].Equals("ExtendTimeOut", StringComparison.InvariantCultureIgnoreCase))
@@ -99,7 +94,7 @@ namespace Telbetec.FiStore.PrinterChannel
             m_SerialPort = null;
             m_PortReceivedDataEvent = null;
             UnadviseCommander();
-            ((IDisposable)m_MyLog).Dispose();
+            m_MyLog.Dispose();
         }
 
         #endregion
@@ -285,7 +280,7 @@ namespace Telbetec.FiStore.PrinterChannel
                 }
                 // A packet is complete only when it ends with the newline trailer; anything
                 // shorter stays buffered and the caller gets Incomplete.
-                if (m_ReadedPacket.EndsWith(m_PacketTrailer) == true)
+                if (m_ReadedPacket.EndsWith(c_PacketTrailer) == true)
                 {
                     m_MyLog.ReadedData(m_SerialPort, m_ReadedPacket, true);
                     Data = m_ReadedPacket;
@@ -311,7 +306,7 @@ namespace Telbetec.FiStore.PrinterChannel
                     return PrintChannelExcept.InvalidParam;
                 // Every command must already carry the newline trailer; the channel never appends
                 // it.
-                if (Data.EndsWith(m_PacketTrailer) == false)
+                if (Data.EndsWith(c_PacketTrailer) == false)
                     return PrintChannelExcept.InvalidParam;
 
                 if (m_bActiveDataReceivedThread == false)
@@ -379,7 +374,7 @@ namespace Telbetec.FiStore.PrinterChannel
                             {
                                 string Buffer = m_SerialPort.ReadExisting();
                                 m_ReadedPacket = m_ReadedPacket + Buffer;
-                                if (m_ReadedPacket.EndsWith(m_PacketTrailer) == true)
+                                if (m_ReadedPacket.EndsWith(c_PacketTrailer) == true)
                                 {
                                     // A complete reply cancels the pending deadline so no TimeOut
                                     // follows the DataReady.
@@ -484,7 +479,7 @@ namespace Telbetec.FiStore.PrinterChannel
                 m_MyLog.ConnectionError(m_SerialPort, Err2);
             }
             
-            bool l_bSafeClose = false;
+            bool l_bCloseFailed = false;
 
             Stream l_BaseStream = m_SerialPort.BaseStream;
             if (m_SerialPort.IsOpen && l_BaseStream != null)
@@ -500,7 +495,7 @@ namespace Telbetec.FiStore.PrinterChannel
                 {
                     // Any failing close step marks the close as unsafe; the method still runs
                     // every remaining step and returns false at the end.
-                    l_bSafeClose = true;
+                    l_bCloseFailed = true;
                     LastException = Err;
                     m_MyLog.ConnectionError(m_SerialPort, Err);
                 }
@@ -510,7 +505,7 @@ namespace Telbetec.FiStore.PrinterChannel
                 }
                 catch (Exception Err)
                 {
-                    l_bSafeClose = true;
+                    l_bCloseFailed = true;
                     LastException = Err;
                     m_MyLog.ConnectionError(m_SerialPort, Err);
                 }
@@ -521,7 +516,7 @@ namespace Telbetec.FiStore.PrinterChannel
             }
             catch (Exception Err2)
             {
-                l_bSafeClose = true;
+                l_bCloseFailed = true;
                 LastException = Err2;
                 m_MyLog.ConnectionError(m_SerialPort, Err2);
             }
@@ -531,7 +526,7 @@ namespace Telbetec.FiStore.PrinterChannel
             if (m_TimeOutTicks > 0 && m_Commander != null)
                 m_Commander.NotifyComPortEvent(ComPortEventType.TimeOut);
             m_TimeOutTicks = 0;
-            return !l_bSafeClose;
+            return !l_bCloseFailed;
         }
         #endregion //Inner methods
     }
