@@ -2,10 +2,8 @@ Imports System.Security.Permissions
 
 Public Class frmHlavne
     Private Function ProcesExistuje(ByVal Nazov As String, Optional ByVal Ukoncit As Boolean = False) As Boolean
-        Dim x As Integer
         Dim aProc As Process
         ProcesExistuje = False
-        x = System.Diagnostics.Process.GetCurrentProcess.SessionId()
         For Each aProc In Process.GetProcesses
             Try
                 If aProc.ProcessName.ToLower = Nazov.ToLower Then
