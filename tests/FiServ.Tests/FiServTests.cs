@@ -7,7 +7,7 @@ using Xunit;
 
 namespace FiServ.Tests
 {
-    // J9 and J10: FiServ's relay as the program joins it (FiStoreControl -> PrinterAccess ->
+    // FiServ's relay as the program joins it (FiStoreControl -> PrinterAccess ->
     // RemotePos -> ReqRspController -> PrintChannel), with the test playing the printer.
     public class FiServRelayTests : IDisposable
     {
@@ -154,7 +154,7 @@ namespace FiServ.Tests
             m_Printer.Dispose();
         }
 
-        // J8 and J10: started from its arguments, it answers the special commands until EXIT.
+        // Started from its arguments, it answers the special commands until EXIT.
         [Fact]
         public void StartsFromArgumentsAndAnswersSpecialCommandsUntilExit()
         {
@@ -203,7 +203,7 @@ namespace FiServ.Tests
             return false;
         }
 
-        // J11: the tray menu, shown in trayer's tray: Stop server, Start server, Exit server.
+        // The tray menu, shown in trayer's tray: Stop server, Start server, Exit server.
         [Fact]
         public void TrayMenuStopsStartsAndExits()
         {

@@ -10,7 +10,7 @@ using Xunit;
 
 namespace FiServ.Tests
 {
-    // J13: the packet channel to the printer's serial port.
+    // The packet channel to the printer's serial port.
     public class PrintChannelTests : IPrintChannelNote, IDisposable
     {
         private readonly string m_WorkFolder = Environment.CurrentDirectory;

@@ -11,7 +11,7 @@ using Xunit;
 
 namespace ObneDor.FiscalModul.TelbetecTcp.Tests
 {
-    // J4 and J5: printing a closed receipt through FiServ, kept awake by UspornyRezim.
+    // Printing a closed receipt through FiServ, kept awake by UspornyRezim.
     public class FmTests : IDisposable
     {
         private readonly string m_WorkFolder = Environment.CurrentDirectory;

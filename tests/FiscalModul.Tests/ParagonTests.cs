@@ -5,7 +5,7 @@ using Xunit;
 
 namespace ObneDor.FiscalModul.TelbetecTcp.Tests
 {
-    // J1 to J3: the receipt's lines and totals, its printer command text and its journal.
+    // The receipt's lines and totals, its printer command text and its journal.
     public class ParagonTests : IDisposable
     {
         private readonly FM m_Fm = new FM

@@ -1,4 +1,4 @@
-' J6 and J7: the 002 window run as the installer runs it, under Mono on the test's X display, with
+' The 002 window run as the installer runs it, under Mono on the test's X display, with
 ' copies of /bin/sleep named winshop, fiserv and servicefp standing in for the watched programs.
 Public Class KillFiServTests
     Implements IDisposable

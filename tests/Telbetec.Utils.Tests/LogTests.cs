@@ -5,7 +5,7 @@ using Xunit;
 
 namespace Telbetec.Utils.Tests
 {
-    // J12: the logs of Telbetec.Utils, set up by a .cfg beside the assembly as its callers have it.
+    // The logs of Telbetec.Utils, set up by a .cfg beside the assembly as its callers have it.
     public class LogTests : IDisposable
     {
         private readonly string m_CfgPath = Path.ChangeExtension(typeof(LogFactory).Assembly.Location, "cfg");
