@@ -290,9 +290,9 @@ namespace Telbetec.Utils
                 // 3 are accepted.
                 int version = int.Parse(line.Remove(0, 12));
 
-                if (version > 3)
+                if (version > s_CUR_CONFIG_VERSION)
                     return SFileOpeningError(eFileRetVal.ConfigFileVersionError_NewerVersion);
-                if (version < 2)
+                if (version < s_MIN_CONFIG_VERSION)
                     return SFileOpeningError(eFileRetVal.ConfigFileVersionError_OldVersion);
             }
             catch { return SFileOpeningError(eFileRetVal.ConfigFileVersionError_DataMismatch); }
